@@ -206,10 +206,12 @@ Public Class Form1
                 End If
                 System.Threading.Thread.Sleep(GreenSwSleep)
             End While
-            Label_GreenSw.ForeColor = Color.Lime
+            Me.Invoke(Sub()
+                          Label_GreenSw.ForeColor = Color.Lime
+                      End Sub)
             cunet_on(2048)
 
-            GreenCount += 1
+            Interlocked.Increment(GreenCount)
             Me.Invoke(Sub()
                           Label_GreenCount.Text = CStr(GreenCount)
                       End Sub)
@@ -220,7 +222,9 @@ Public Class Form1
                 End If
                 System.Threading.Thread.Sleep(GreenSwSleep)
             End While
-            Label_GreenSw.ForeColor = Color.Black
+            Me.Invoke(Sub()
+                          Label_GreenSw.ForeColor = Color.Black
+                      End Sub)
             cunet_off(2048)
         End While
     End Sub
@@ -238,10 +242,12 @@ Public Class Form1
                 End If
                 System.Threading.Thread.Sleep(YellowSwSleep)
             End While
-            Label_YellowSw.ForeColor = Color.Orange
+            Me.Invoke(Sub()
+                          Label_YellowSw.ForeColor = Color.Orange
+                      End Sub)
             cunet_on(2049)
 
-            YellowCount += 1
+            Interlocked.Increment(YellowCount)
             Me.Invoke(Sub()
                           Label_YellowCount.Text = CStr(YellowCount)
                       End Sub)
@@ -252,7 +258,9 @@ Public Class Form1
                 End If
                 System.Threading.Thread.Sleep(YellowSwSleep)
             End While
-            Label_YellowSw.ForeColor = Color.Black
+            Me.Invoke(Sub()
+                          Label_YellowSw.ForeColor = Color.Black
+                      End Sub)
             cunet_off(2049)
         End While
     End Sub
@@ -270,10 +278,12 @@ Public Class Form1
                 End If
                 System.Threading.Thread.Sleep(RedSwSleep)
             End While
-            Label_RedSw.ForeColor = Color.Red
+            Me.Invoke(Sub()
+                          Label_RedSw.ForeColor = Color.Red
+                      End Sub)
             cunet_on(2050)
 
-            RedCount += 1
+            Interlocked.Increment(RedCount)
             Me.Invoke(Sub()
                           Label_RedCount.Text = CStr(RedCount)
                       End Sub)
@@ -284,7 +294,9 @@ Public Class Form1
                 End If
                 System.Threading.Thread.Sleep(RedSwSleep)
             End While
-            Label_RedSw.ForeColor = Color.Black
+            Me.Invoke(Sub()
+                          Label_RedSw.ForeColor = Color.Black
+                      End Sub)
             cunet_off(2050)
         End While
     End Sub
@@ -331,29 +343,31 @@ Public Class Form1
                           End Sub)
             End If
 
-            If cu_on(2052) Then
-                Label_Led1.ForeColor = Color.Aqua
-            Else
-                Label_Led1.ForeColor = Color.Black
-            End If
+            Me.Invoke(Sub()
+                          If cu_on(2052) Then
+                              Label_Led1.ForeColor = Color.Aqua
+                          Else
+                              Label_Led1.ForeColor = Color.Black
+                          End If
 
-            If cu_on(2053) Then
-                Label_Led2.ForeColor = Color.Aqua
-            Else
-                Label_Led2.ForeColor = Color.Black
-            End If
+                          If cu_on(2053) Then
+                              Label_Led2.ForeColor = Color.Aqua
+                          Else
+                              Label_Led2.ForeColor = Color.Black
+                          End If
 
-            If cu_on(2054) Then
-                Label_Led3.ForeColor = Color.Aqua
-            Else
-                Label_Led3.ForeColor = Color.Black
-            End If
+                          If cu_on(2054) Then
+                              Label_Led3.ForeColor = Color.Aqua
+                          Else
+                              Label_Led3.ForeColor = Color.Black
+                          End If
 
-            If cu_on(2051) Then
-                Label_buzzer.ForeColor = Color.Red
-            Else
-                Label_buzzer.ForeColor = Color.Black
-            End If
+                          If cu_on(2051) Then
+                              Label_buzzer.ForeColor = Color.Red
+                          Else
+                              Label_buzzer.ForeColor = Color.Black
+                          End If
+                      End Sub)
 
             idx += 1
             ' Bit 3 of idx flips every 8 passes. With the 10 ms sleep, output 2055 changes state

@@ -9,6 +9,8 @@ Public Class Form1Tests
     Private ReadOnly form As New Form1()
 
     Public Sub New()
+        ' As under a debugger on Windows: a control touched off the UI thread throws.
+        Control.CheckForIllegalCrossThreadCalls = True
         Environment.SetEnvironmentVariable("CUNET_MEM", mem)
         form.Show()
     End Sub
